@@ -52,8 +52,14 @@ Module modApplicationPropertyInit_dotNet
         Dim PrdName As String = readIniValue(prodpath & "\localdata.ini", "LOCAL", "ProductName")
         Return PrdName
     End Function
+    ''' <summary>
+    ''' A value of localdata.ini in the product folder.
+    ''' </summary>
+    Public Function getLocalData(ByVal key As String, ByVal section As String) As String
+        Return readIniValue(prodpath & "\localdata.ini", section, key)
+    End Function
     Private Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim strArray As New StringBuilder
+        Dim strArray As New StringBuilder(255)
         Dim Size As Integer
         ' Pads the buffer to 255 characters so that Capacity is at least 255.
         ' GetPrivateProfileString writes at most Size characters into it. Left and Trim then strip
