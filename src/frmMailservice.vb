@@ -83,13 +83,14 @@ Public Class frmMailservice
                             If Not String.IsNullOrEmpty(Attachment) AndAlso File.Exists(Attachment) Then
                                 If fileExceedsSizeLimit(Attachment, 10) Then
                                     updateTable(his_id, "Failed", "Attachment size exceeded 10Mb")
-                                    ' Unlike the oversized generated file, this row is not
-                                    ' deleted.
+                                    CON.ExecuteQry("delete from TA_Mail_Content_sts where TMCS_his_id = " & his_id, True, Nothing, 30000)
                                     Exit Sub
                                 End If
                                 CON.ExecuteQry("update TA_Mail_Content_sts set TMCS_FileName = '" & Replace(Attachment, "'", "''") & "' where TMCS_HIS_ID =" & his_id, True, Nothing, 30000)
                             Else
                                 updateTable(his_id, "Failed", "Attachment missing")
+                                CON.ExecuteQry("delete from TA_Mail_Content_sts where TMCS_his_id = " & his_id, True, Nothing, 30000)
+                                Exit Sub
                             End If
                         End If
                         If File.Exists(Attachment) Then

@@ -65,6 +65,21 @@ Public Class Product
         Return Directory.GetFiles(Path.Combine(Maildir, "new")).Select(Function(f) IO.File.ReadAllText(f)).ToArray()
     End Function
 
+    ' The decoded content of the attachment with this file name in a stored mail, or Nothing.
+    Public Shared Function Attachment(ByVal mail As String, ByVal fileName As String) As Byte()
+        Dim found As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(mail, "filename=""?" & Text.RegularExpressions.Regex.Escape(fileName) & """?\r?\n\r?\n([A-Za-z0-9+/=\r\n]+)")
+        Return If(found.Success, Convert.FromBase64String(found.Groups(1).Value), Nothing)
+    End Function
+
+    ' Points the program's code in this test process at this product's server, as
+    ' frmMailservice.New does; localdata.ini goes into bin/, the product folder of these tests.
+    Public Sub Connect()
+        WriteLocalData(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."), SqlPort)
+        Assert.True(initializeConnectionObject("RPOS7"))
+        CON = New classConnection(getLocalData("DBName", "LOCAL"))
+        Mail.getMailDetails()
+    End Sub
+
     Public Sub Execute(ByVal sql As String, ByVal ParamArray values As Object())
         Scalar(sql, values)
     End Sub
