@@ -130,8 +130,7 @@ Module Mail
                     .To = SendToMailId
                     .TextBody = SendToMessage
                     If Trim(AttachedFiel) <> "" Then
-                        ' The dot stays in the type, e.g. report.pdf gives "application/.pdf".
-                        AddAttachment(objmail, AttachedFiel, Path.GetFileName(AttachedFiel), "application/" & Path.GetExtension(AttachedFiel))
+                        AddAttachment(objmail, AttachedFiel, Path.GetFileName(AttachedFiel), "application/" & Path.GetExtension(AttachedFiel).TrimStart("."c))
                     End If
 
                     ' 2 is cdoSendUsingPort: deliver to the SMTP server over the network.
