@@ -13,8 +13,8 @@ Public Class Product
     Private ReadOnly servers As New List(Of Process)
 
     Public Sub New()
+        Directory.CreateDirectory(Binn)
         For Each file As String In Directory.GetFiles(Path.Combine(Root, "product/binn"))
-            Directory.CreateDirectory(Binn)
             IO.File.Copy(file, Path.Combine(Binn, Path.GetFileName(file)))
         Next
         IO.File.Delete(Path.Combine(Binn, "ErrorLog.txt")) ' left by a run of the built program
