@@ -94,12 +94,13 @@ Module Mail
         Catch ex As Exception
             updateTable(id, "Failed", ex.Message)
             ErrorHandler.WriteErrorLog(ex.StackTrace & vbCrLf & "id = " & id, True, "Mail", "MailSending", False, "")
+            Return False
         Finally
+            If Not client Is Nothing Then client.Dispose()
             client = Nothing
             ' Runs after success and failure alike, so the content row is removed either way.
             CON.ExecuteQry("delete from TA_Mail_Content_sts where TMCS_HIS_ID= " & id & "", True, Nothing, 30000)
         End Try
-        ' Also reached after a caught exception; only an invalid recipient returns False.
         Return True
     End Function
     Public Function sendMail(ByVal id As Integer, ByVal SendToSubject As String, ByVal SendToMessage As String, ByVal SendToMailId As String, Optional ByVal AttachedFiel As String = "", Optional ByVal DontShowSendMessage As Boolean = True, Optional ByVal _

@@ -37,6 +37,7 @@ Public Class frmMailservice
             tmrMail.Enabled = True
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "frmMain", "Sub new", False, "")
+            End
         End Try
     End Sub
 
@@ -144,7 +145,9 @@ Public Class frmMailservice
                             Return filename
                         End If
                     Else
-                        ' Returns "" without writing any status.
+                        ' Still running after the wait: it is stopped and the row failed as above.
+                        proc.Kill()
+                        updateTable(id, "Failed", "File size exceeded the limit")
                         Return ""
                     End If
                 End Using

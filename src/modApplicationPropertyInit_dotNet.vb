@@ -104,6 +104,7 @@ If key.ToUpper= "PASSWORD" Then key = "pwassword"
             regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & companyname, True)
             If Not regKey Is Nothing Then Authpath = regKey.GetValue("DEPATH") & "\auth.cfg"
         End If
+        If Not regKey Is Nothing Then regKey.Close()
 
         If File.Exists(Authpath) Then
             dealerID = readIniValue(Authpath, "DEALER", "DealerId")

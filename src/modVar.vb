@@ -11,7 +11,7 @@ Module modVar
     Public Function IsValidEmail(ByVal strIn As String) As Boolean
         ' Return true if strIn is in valid e-mail format.
         Return Regex.IsMatch(strIn, _
-               "^([\w-\.]+)@((\[[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}\.)|(([\w-]+\.)+))([a-zA-Z]{2,4}|[0-9]{1,3})(\]?)$")
+               "^([\w-\.]+)@((\[[0-9]{1,3}\.[0-9]{1,3}\.[0-9]{1,3}\.)|(([\w-]+\.)+))([a-zA-Z]{2,}|[0-9]{1,3})(\]?)$")
     End Function
 
     Private IsSysError As Boolean

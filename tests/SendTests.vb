@@ -8,15 +8,17 @@ Public Class SendTests
             product.Queue(1, "anna@example.com")
             product.Queue(2, "ben@example.com", file)
             product.Queue(3, "not an address")
+            product.Queue(4, "dana@example.travel")
             Assert.True(Product.WaitUntil(Function() product.Queued() = 0, 40), product.Log)
-            Dim mails As String() = product.Mails().OrderBy(Function(m) m.IndexOf("Subject 2")).ToArray()
-            Assert.Equal(2, mails.Length)
+            Dim mails As String() = product.Mails().OrderBy(Function(m) m.Substring(m.IndexOf("Subject: "))).ToArray()
+            Assert.Equal(3, mails.Length)
             Assert.Contains("To: anna@example.com", mails(0))
             Assert.Contains("Subject: Subject 1", mails(0))
             Assert.Contains("Body 1", mails(0))
             Assert.Contains("To: ben@example.com", mails(1))
             Assert.Equal("Invoice 7: 42.00", Text.Encoding.UTF8.GetString(Product.Attachment(mails(1), "invoice.txt")))
-            Assert.Equal({"Success", "Success", "Failed Not a valid Email Address"}, {product.History(1), product.History(2), product.History(3)})
+            Assert.Contains("To: dana@example.travel", mails(2))
+            Assert.Equal({"Success", "Success", "Failed Not a valid Email Address", "Success"}, {product.History(1), product.History(2), product.History(3), product.History(4)})
         End Using
     End Sub
 

@@ -19,12 +19,17 @@ Public Class StartTests
         End Using
     End Sub
 
+    ' With no product name the start fails, and the program ends rather than run without its timer.
     <Fact>
-    Public Sub Start_WithoutTaccConfig_LogsTheMissingFile()
+    Public Sub Start_WithoutTaccConfigOrItsProductName_LogsAndEnds()
         Using product As New Product()
             IO.File.Delete(Path.Combine(product.Binn, "TACC_Config.XML"))
             product.StartProgram()
-            Assert.True(Product.WaitUntil(Function() product.Log.Contains("TACC_Config.XML file is missing"), 20))
+            Assert.True(product.Program.WaitForExit(30000))
+            Assert.Contains("TACC_Config.XML file is missing", product.Log)
+            IO.File.WriteAllText(Path.Combine(product.Binn, "TACC_Config.XML"), "<TACC></TACC>")
+            product.StartProgram()
+            Assert.True(product.Program.WaitForExit(30000))
         End Using
     End Sub
 
