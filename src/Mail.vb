@@ -103,7 +103,7 @@ Module Mail
         End Try
         Return True
     End Function
-    Public Function sendMail(ByVal id As Integer, ByVal SendToSubject As String, ByVal SendToMessage As String, ByVal SendToMailId As String, Optional ByVal AttachedFiel As String = "", Optional ByVal DontShowSendMessage As Boolean = True, Optional ByVal _
+    Public Function sendMail(ByVal id As Integer, ByVal SendToSubject As String, ByVal SendToMessage As String, ByVal SendToMailId As String, Optional ByVal AttachedFile As String = "", Optional ByVal DontShowSendMessage As Boolean = True, Optional ByVal _
            SendAsSystem As Integer = 0) As Boolean
         Try
             Dim M As String
@@ -130,8 +130,8 @@ Module Mail
                     .From = """" & TmpACCNAME & """ " & "<" & TmpMAILADDR & ">"
                     .To = SendToMailId
                     .TextBody = SendToMessage
-                    If Trim(AttachedFiel) <> "" Then
-                        AddAttachment(objmail, AttachedFiel, Path.GetFileName(AttachedFiel), "application/" & Path.GetExtension(AttachedFiel).TrimStart("."c))
+                    If Trim(AttachedFile) <> "" Then
+                        AddAttachment(objmail, AttachedFile, Path.GetFileName(AttachedFile), "application/" & Path.GetExtension(AttachedFile).TrimStart("."c))
                     End If
 
                     ' 2 is cdoSendUsingPort: deliver to the SMTP server over the network.

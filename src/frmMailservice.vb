@@ -133,15 +133,15 @@ Public Class frmMailservice
                 Using proc As Process = Process.Start(STR_MYAPP_PATH & "\Report_exporter.exe", args)
                     ' Waits up to 300000 ms (5 minutes). WaitForExit returns False if the process
                     ' has not exited by then.
-                    Dim fileSize As Boolean = proc.WaitForExit(300000)
+                    Dim exited As Boolean = proc.WaitForExit(300000)
                     If proc.HasExited Then
-                        If fileSize = False Then
+                        If exited = False Then
                             updateTable(id, "Failed", "File size exceeded the limit")
                             Return ""
-                        ElseIf fileSize = True AndAlso File.Exists(filename) = False Then
+                        ElseIf exited = True AndAlso File.Exists(filename) = False Then
                             updateTable(id, "Failed", "No records available")
                             Return ""
-                        ElseIf fileSize = True AndAlso File.Exists(filename) = True Then
+                        ElseIf exited = True AndAlso File.Exists(filename) = True Then
                             Return filename
                         End If
                     Else

@@ -59,18 +59,18 @@ Module modApplicationPropertyInit_dotNet
         Return readIniValue(prodpath & "\localdata.ini", section, key)
     End Function
     Private Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim strArray As New StringBuilder(255)
+        Dim buffer As New StringBuilder(255)
         Dim Size As Integer
         ' Pads the buffer to 255 characters so that Capacity is at least 255.
         ' GetPrivateProfileString writes at most Size characters into it. Left and Trim then strip
         ' the padding, and a missing key comes back as "".
-        strArray.Append(Space(255))
-        Size = strArray.Capacity
+        buffer.Append(Space(255))
+        Size = buffer.Capacity
 ' A key of PASSWORD, in any letter case, is read from the entry named pwassword.
 If key.ToUpper= "PASSWORD" Then key = "pwassword"
 
-        GetPrivateProfileString(section, key, "", strArray, Size, iniPath)
-        Return Trim(Left(strArray.ToString, Size))
+        GetPrivateProfileString(section, key, "", buffer, Size, iniPath)
+        Return Trim(Left(buffer.ToString, Size))
     End Function
     Public Sub OverRideDealerinfo(ByVal pname As String)
         Dim companyname As String = Trim(FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).CompanyName)
