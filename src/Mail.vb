@@ -134,14 +134,14 @@ Module Mail
                         AddAttachment(objmail, AttachedFile, Path.GetFileName(AttachedFile), "application/" & Path.GetExtension(AttachedFile).TrimStart("."c))
                     End If
 
-                    ' 2 is cdoSendUsingPort: deliver to the SMTP server over the network.
-                    .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/sendusing") = 2
+                    ' Deliver to the SMTP server over the network.
+                    .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/sendusing") = cdoSendUsingPort
 
                     ' SMTP server
                     .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/smtpserver") = TmpSMTPSER
 
                     ' Use SMTP Authentication
-                    .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/smtpauthenticate") = 1
+                    .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/smtpauthenticate") = cdoBasic
 
                     ' Specify the account username
                     .Configuration.Fields.item("http://schemas.microsoft.com/cdo/configuration/sendusername") = TmpDOMAIN
