@@ -22,8 +22,7 @@ Module Mail
     Private Const cdoSendUsingPort = 2
 
     Public Sub getMailDetails()
-        Dim dt As New DataTable
-        dt = CON.GetDataTable("select TA_ACCNAME,TA_USERNAME,TA_PASSWD,TA_MAILADDR,TMDS_SMTPSER,TMDS_POP3SER,TMDS_PORT,TMDS_SMTPPort, TMDS_POP3_SSL,TMDS_SMTP_SSL,TMDS_POP3Port from TA_MAIL_SETTINGS inner join TA_MAIL_Domain_SETTINGS  on TA_domain_id = TMDS_id where TA_isactive=1", Nothing)
+        Dim dt As DataTable = CON.GetDataTable("select TA_ACCNAME,TA_USERNAME,TA_PASSWD,TA_MAILADDR,TMDS_SMTPSER,TMDS_POP3SER,TMDS_PORT,TMDS_SMTPPort, TMDS_POP3_SSL,TMDS_SMTP_SSL,TMDS_POP3Port from TA_MAIL_SETTINGS inner join TA_MAIL_Domain_SETTINGS  on TA_domain_id = TMDS_id where TA_isactive=1", Nothing)
         Dim i As Integer
         ' Every pass reads row 0, so with several active accounts the first row wins; with none,
         ' the fields keep earlier values.
@@ -69,9 +68,7 @@ Module Mail
                 Dim i As Integer
                 For i = 0 To UBound(tempFiles)
                     If (System.IO.File.Exists(tempFiles(i))) Then
-                        Using msgAttachment As New Attachment(tempFiles(i))
-                            message.Attachments.Add(New Attachment((tempFiles(i))))
-                        End Using
+                        message.Attachments.Add(New Attachment(tempFiles(i)))
                     End If
                 Next
                 client.Port = tmpSMTPPORT
@@ -87,7 +84,6 @@ Module Mail
                 ' Releases the attachments' file streams.
                 For Each atch In message.Attachments
                     atch.Dispose()
-                    atch = Nothing
                 Next
                 message.Attachments.Dispose()
             End Using
@@ -214,8 +210,6 @@ Module Mail
             AddAttachment = BP
         Catch ex As Exception
             ErrorHandler.WriteErrorLog(ex.Message, True, "Mail", "AddAttachment", False, "")
-            Dim ErrNo As Long = Err.Number
-            Dim ErrSource As String = Err.Description
         End Try
 
     End Function

@@ -4,7 +4,6 @@ Imports Microsoft.VisualBasic.FileIO
 Public Class frmMailservice
     Private xd As New Xml.XmlDocument()
     Private nodlst As Xml.XmlNodeList
-    Private nod As Xml.XmlNode
     Private databasename As String = ""
 
     Public Sub New()
@@ -43,8 +42,7 @@ Public Class frmMailservice
 
     Private Sub tmrMail_Tick(sender As Object, e As EventArgs) Handles tmrMail.Tick
         Dim his_id As Integer
-        Dim dt As New DataTable
-        Dim Val As Boolean = False
+        Dim dt As DataTable
         Dim MAILBody, MailSub, EmailAddress, Attachment As String
         Attachment = ""
         Try

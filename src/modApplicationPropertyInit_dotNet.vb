@@ -49,8 +49,7 @@ Module modApplicationPropertyInit_dotNet
         objAP = Nothing
     End Sub
     Public Function GetPrdName_AppProperty() As String
-        Dim PrdName As String = readIniValue(prodpath & "\localdata.ini", "LOCAL", "ProductName")
-        Return PrdName
+        Return readIniValue(prodpath & "\localdata.ini", "LOCAL", "ProductName")
     End Function
     ''' <summary>
     ''' A value of localdata.ini in the product folder.
