@@ -65,8 +65,8 @@ Module modApplicationPropertyInit_dotNet
         ' the padding, and a missing key comes back as "".
         buffer.Append(Space(255))
         Size = buffer.Capacity
-' A key of PASSWORD, in any letter case, is read from the entry named pwassword.
-If key.ToUpper= "PASSWORD" Then key = "pwassword"
+        ' A key of PASSWORD, in any letter case, is read from the entry named pwassword.
+        If key.ToUpper = "PASSWORD" Then key = "pwassword"
 
         GetPrivateProfileString(section, key, "", buffer, Size, iniPath)
         Return Trim(Left(buffer.ToString, Size))
